@@ -1,0 +1,5 @@
+Module Program
+    Sub Main()
+        Application.Run(New frmSync)
+    End Sub
+End Module
