@@ -31,7 +31,7 @@ Public Class pelritoProgress
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
-        If _imgEmpty Is Nothing Or _iMax <= 0 Then Exit Sub
+        If _imgEmpty Is Nothing Then Exit Sub
         Dim iFull As Integer = Height * _iVal \ _iMax
         e.Graphics.DrawImage(_imgEmpty, ClientRectangle)
         e.Graphics.SetClip(New Rectangle(0, Height - iFull, Width, iFull))

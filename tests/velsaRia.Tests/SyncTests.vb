@@ -105,6 +105,14 @@ Public Class SyncTests
         GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(f.Controls(sName), {EventArgs.Empty})
     End Sub
 
+    ''' <summary>
+    ''' Established TCP connections to the test server, read from /proc/net/tcp.
+    ''' </summary>
+    Private Function ServerConnections() As Integer
+        Dim sPort As String = ":" & iPort.ToString("X4")
+        Return File.ReadAllLines("/proc/net/tcp").Select(Function(s) s.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).Count(Function(a) a(3) = "01" AndAlso (a(1).EndsWith(sPort) Or a(2).EndsWith(sPort)))
+    End Function
+
     Private Function CentreColour(c As Control) As Integer
         Using oBitmap As New Bitmap(c.Width, c.Height)
             c.DrawToBitmap(oBitmap, New Rectangle(0, 0, c.Width, c.Height))
@@ -137,16 +145,16 @@ Public Class SyncTests
 
     <Fact>
     Sub ChangesOnlySendsTheEditsAfterTheLastMarker()
-        Put(sData, "Jobs/A12/A12.JFL", String.Join(vbCrLf, "{_CLASS:""PLOT"",_FOID:""P1"",_EDITTED:""Yes""}", "{Comment:""Job Sent @ 2026-01-01"",}",
-            "{_CLASS:""PLOT"",_FOID:""P2""}", "{_CLASS:""PLOT"",_FOID:""P3"",Name:""Oak, old"",_EDITTED:""Yes""}", ""))
+        Dim sOld As String = String.Join(vbCrLf, "{_CLASS:""PLOT"",_FOID:""P1"",_EDITTED:""Yes""}", "{Comment:""Job Sent @ 2026-01-01"",}",
+            "{_CLASS:""PLOT"",_FOID:""P2""}", "{_CLASS:""PLOT"",_FOID:""P3"",Name:""Oak, old"",_EDITTED:""Yes""}", "")
+        Put(sData, "Jobs/A12/A12.JFL", sOld)
         Settings("SYNC=Change")
         Sync()
         Dim aSent As String() = Directory.GetFiles(sData & "/OutBox")
         Assert.Single(aSent)
         Assert.Matches("A12\(\d{4}\)\.JFL$", aSent(0))
         Assert.Equal({"{_CLASS:""PLOT"",_FOID:""P3"",Name:""Oak, old"",_EDITTED:""Yes""}"}, File.ReadAllLines(aSent(0)))
-        Assert.StartsWith("{Comment:""Job Sent @ ", File.ReadAllLines(sJob).Last())
-        Assert.Equal(5, File.ReadAllLines(sJob).Length)
+        Assert.Matches("^" & Text.RegularExpressions.Regex.Escape(sOld) & "\{Comment:""Job Sent @ [^\r\n]+"",\}\r\n\z", File.ReadAllText(sJob))
     End Sub
 
     <Fact>
@@ -302,9 +310,11 @@ Public Class SyncTests
         Settings("SYNC=Cloud")
         f = Start()
         WaitFor(Function() aSeen.Contains("Sending updates"), 30)
+        Assert.NotEqual(0, ServerConnections())
         Click(f, "lnkAbort")
-        WaitFor(Function() f.IsDisposed, 5)
+        WaitFor(Function() f.IsDisposed AndAlso ServerConnections() = 0, 5)
         Assert.True(f.IsDisposed)
+        Assert.Equal(0, ServerConnections())
         Assert.DoesNotContain("Sync Complete", aSeen)
     End Sub
 End Class
