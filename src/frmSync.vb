@@ -97,9 +97,9 @@ Public Class frmSync
             If sLine.StartsWith("{Comment:""Job Sent") Then
                 iStart = iLen
             End If
-            ' Counts characters plus two per line for a CR/LF ending. The offset matches the byte
-            ' position only when every line ends in CR/LF and holds single-byte characters.
-            iLen = iLen + (sLine.Length + 2)
+            ' Counts the line's bytes in the file's encoding plus two for a CR/LF ending. The offset
+            ' matches the byte position only when every line ends in CR/LF.
+            iLen = iLen + (sr.CurrentEncoding.GetByteCount(sLine) + 2)
 
         Loop
 
@@ -364,7 +364,7 @@ Public Class frmSync
 
                     sOldJSON = "_CLASS:""PLOT"",_FOID:""" & aD(0) & """,_GEOM:""POINT(0 0)"",_STYLE:""Green,112"""
 
-                    For i = 1 To aD.Length - 1
+                    For i = 1 To Math.Min(aD.Length, aLine.Length) - 1
                         Try
                             sOldJSON = sOldJSON & "," & aLine(i) & ":""" & aD(i) & """"
                         Catch
@@ -421,7 +421,7 @@ Public Class frmSync
                 ' 0)",_STYLE:"Green,112",Name:"Oak"},
                 s = "{_CLASS:""PLOT"",_FOID:""" & aD(0) & """,_GEOM:""POINT(0 0)"",_STYLE:""Green,112"""
 
-                For i = 1 To aD.Length - 1
+                For i = 1 To Math.Min(aD.Length, aLine.Length) - 1
                     Try
                         s = s & "," & aLine(i) & ":""" & aD(i) & """"
                     Catch
@@ -458,7 +458,7 @@ Public Class frmSync
             sValues = sValues & v & ","
         Next
         If bIncludeHeader Then sw.WriteLine(sFields.Trim(","))
-        sw.WriteLine(sValues.Trim(","))
+        sw.WriteLine(sValues.Substring(0, Math.Max(sValues.Length - 1, 0)))
     End Sub
 
     Private Function ConvertJFLtoCSV(ByVal sJFL As String) As Boolean
@@ -559,6 +559,7 @@ Public Class frmSync
         sList = New List(Of String)
         pauseForSecs(1)
         bres = myFTP.GetRecursiveFileList(sRemoteFolder, sList)
+        If bres = False Then Return False
 
         If sList Is Nothing Then
             UpdateStatus("No Maps")
@@ -760,8 +761,7 @@ Public Class frmSync
         ElseIf _iStage = 6 Then
 
             UpdateStatus("Checking Maps")
-            ' The result is not checked, so the sync still moves to the summary stage.
-            RetreiveMapsFromFTP()
+            If RetreiveMapsFromFTP() = False Then Exit Sub
             _iStage = 999
 
         ElseIf _iStage = 999 Then

@@ -76,17 +76,22 @@ Public Class pelritoFTP
 
     ''' <summary>
     ''' Adds "path=size" for every file below the folder, such as "\OS DATA\North\t.jpg=1234".
-    ''' sList becomes Nothing when the folder does not exist.
+    ''' sList becomes Nothing when the folder does not exist. False when the listing fails.
     ''' </summary>
     Public Function GetRecursiveFileList(ByVal sFolder As String, ByRef sList As List(Of String)) As Boolean
-        If Not _ftp.DirectoryExists(ToFTP(sFolder)) Then
-            sList = Nothing
+        Try
+            If Not _ftp.DirectoryExists(ToFTP(sFolder)) Then
+                sList = Nothing
+                Return True
+            End If
+            For Each oItem As FtpListItem In _ftp.GetListing(ToFTP(sFolder), FtpListOption.Recursive)
+                If oItem.Type = FtpObjectType.File Then sList.Add(oItem.FullName.Replace("/", "\") & "=" & oItem.Size)
+            Next
+            Return True
+        Catch ex As Exception
+            ReportError(ex)
             Return False
-        End If
-        For Each oItem As FtpListItem In _ftp.GetListing(ToFTP(sFolder), FtpListOption.Recursive)
-            If oItem.Type = FtpObjectType.File Then sList.Add(oItem.FullName.Replace("/", "\") & "=" & oItem.Size)
-        Next
-        Return True
+        End Try
     End Function
 
     ''' <summary>

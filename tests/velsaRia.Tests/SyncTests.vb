@@ -145,7 +145,7 @@ Public Class SyncTests
 
     <Fact>
     Sub ChangesOnlySendsTheEditsAfterTheLastMarker()
-        Dim sOld As String = String.Join(vbCrLf, "{_CLASS:""PLOT"",_FOID:""P1"",_EDITTED:""Yes""}", "{Comment:""Job Sent @ 2026-01-01"",}",
+        Dim sOld As String = String.Join(vbCrLf, "{_CLASS:""PLOT"",_FOID:""P1"",Name:""北海道札幌市中央区"",_EDITTED:""Yes""}", "{Comment:""Job Sent @ 2026-01-01"",}",
             "{_CLASS:""PLOT"",_FOID:""P2""}", "{_CLASS:""PLOT"",_FOID:""P3"",Name:""Oak, old"",_EDITTED:""Yes""}", "")
         Put(sData, "Jobs/A12/A12.JFL", sOld)
         Settings("SYNC=Change")
