@@ -43,10 +43,8 @@ Public Class frmSync
     End Sub
 
     Private Sub UpdateStatus(sMsg As String)
-        Dim iStage As Integer
         ' Example: stage 2 with 3 files uploaded shows 5 against the current maximum.
-        iStage = _iStage + _iUploadCount + _iDownloadCount + _iMapsDownloadCount
-        pelritoProgressBar.SetVal(iStage)
+        pelritoProgressBar.SetVal(_iStage + _iUploadCount + _iDownloadCount + _iMapsDownloadCount)
         ' A leading "#" sends the rest of the text to the summary label.
         If sMsg.StartsWith("#") Then
             lblSummary.Text = sMsg.Substring(1)
@@ -149,7 +147,7 @@ Public Class frmSync
         Dim sOutboxFile As String = ""
         Dim sFileName As String = Path.GetFileNameWithoutExtension(sJob)
         Dim sDevice As String = ""
-        If GetConfigSetting(("OUTBOXFORMAT")).Contains("Device") Then sDevice = GetConfigSetting("DEVICE")
+        If GetConfigSetting("OUTBOXFORMAT").Contains("Device") Then sDevice = GetConfigSetting("DEVICE")
         sOutboxFile = sOutboxFolder & "\" & sDevice & sFileName
         If sPartialSuffix <> "" Then
             sOutboxFile = sOutboxFile & "(" & sPartialSuffix & ")"
@@ -170,8 +168,7 @@ Public Class frmSync
         sFirstLine = sr.ReadLine
         sr.Close()
         If sFirstLine Is Nothing Then Return False
-        Dim sJ As String = ExtractJSONfield("ForceAllSend", sFirstLine)
-        If sJ = "Yes" Then Return True
+        If ExtractJSONfield("ForceAllSend", sFirstLine) = "Yes" Then Return True
         Return False
 
     End Function
@@ -199,7 +196,7 @@ Public Class frmSync
             sPartialSuffix = PartialSuffix()
             sOutBoxFile = mkOutboxFileName(sOutboxFolder, sJOB, sPartialSuffix)
 
-            BuildChangesFile(sJOB, CStr(sOutBoxFile))
+            BuildChangesFile(sJOB, sOutBoxFile)
         Else
             sOutBoxFile = mkOutboxFileName(sOutboxFolder, sJOB, "")
             File.Copy(sJOB, sOutBoxFile, True)
@@ -552,14 +549,12 @@ Public Class frmSync
         ClearTempCache()
 
         Dim sMappingFolder As String
-        Dim bres As Boolean
         Dim sFile As String
 
         sMappingFolder = GetMyMappingMobileFolder()
         sList = New List(Of String)
         pauseForSecs(1)
-        bres = myFTP.GetRecursiveFileList(sRemoteFolder, sList)
-        If bres = False Then Return False
+        If Not myFTP.GetRecursiveFileList(sRemoteFolder, sList) Then Return False
 
         If sList Is Nothing Then
             UpdateStatus("No Maps")
@@ -617,7 +612,6 @@ Public Class frmSync
 
     Private Function RetreiveMyInboxFromFTP() As Boolean
         Dim sList As List(Of String)
-        Dim bres As Boolean
         Dim sInboxFolder As String = GetConfigSetting("USERNAME")
         Dim sSaveTo As String
         Dim sJFL As String
@@ -657,13 +651,8 @@ Public Class frmSync
                 sSaveTo = sJFL & "\" & Path.GetFileName(sFtpFile)
             End If
 
-            bres = myFTP.RetrieveFromFTP(sFtpFile, sSaveTo, True)
-            If bres = False Then
-                Return False
-            Else
-
-                _iDownloadCount = _iDownloadCount + 1
-            End If
+            If Not myFTP.RetrieveFromFTP(sFtpFile, sSaveTo, True) Then Return False
+            _iDownloadCount = _iDownloadCount + 1
 
             If Path.GetExtension(sFtpFile).ToUpper = ".CSV" Then
                 If GetConfigSetting("COMPANY").ToUpper = "LANVIVAN" Then
