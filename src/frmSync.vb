@@ -314,7 +314,7 @@ Public Class frmSync
         Dim sR As StreamReader
         Dim sW As StreamWriter
         Dim sLine As String
-        Dim aLine() As String
+        Dim aHeader() As String
         Dim i As Integer
         Dim sExtra As String
         Dim sOldFOID As String
@@ -324,7 +324,7 @@ Public Class frmSync
 
         sR = New StreamReader(sCSV)
         sW = New StreamWriter(sJFL)
-        aLine = Nothing
+        aHeader = Nothing
         sOldFOID = ""
         sOldJSON = ""
         iPlotCount = 0
@@ -336,9 +336,9 @@ Public Class frmSync
             End If
 
             ' The first line is the header. Its names become the field keys for every later row.
-            If aLine Is Nothing Then
+            If aHeader Is Nothing Then
                 ' The split takes no account of quotes, so values must not contain commas.
-                aLine = sLine.Split(",")
+                aHeader = sLine.Split(",")
             Else
                 Dim aD() As String = sLine.Split(",")
                 ' Only consecutive rows with the same first column merge into one record. The same
@@ -361,9 +361,9 @@ Public Class frmSync
 
                     sOldJSON = "_CLASS:""PLOT"",_FOID:""" & aD(0) & """,_GEOM:""POINT(0 0)"",_STYLE:""Green,112"""
 
-                    For i = 1 To Math.Min(aD.Length, aLine.Length) - 1
+                    For i = 1 To Math.Min(aD.Length, aHeader.Length) - 1
                         Try
-                            sOldJSON = sOldJSON & "," & aLine(i) & ":""" & aD(i) & """"
+                            sOldJSON = sOldJSON & "," & aHeader(i) & ":""" & aD(i) & """"
                         Catch
                             sOldJSON = ""
 
@@ -394,13 +394,13 @@ Public Class frmSync
         Dim sR As StreamReader
         Dim sW As StreamWriter
         Dim sLine As String
-        Dim aLine() As String
+        Dim aHeader() As String
         Dim s As String
         Dim i As Integer
 
         sR = New StreamReader(sCSV)
         sW = New StreamWriter(sJFL)
-        aLine = Nothing
+        aHeader = Nothing
 
         Do
             sLine = sR.ReadLine()
@@ -408,8 +408,8 @@ Public Class frmSync
                 Exit Do
             End If
 
-            If aLine Is Nothing Then
-                aLine = sLine.Split(",")
+            If aHeader Is Nothing Then
+                aHeader = sLine.Split(",")
             Else
                 Dim aD() As String = sLine.Split(",")
 
@@ -418,9 +418,9 @@ Public Class frmSync
                 ' 0)",_STYLE:"Green,112",Name:"Oak"},
                 s = "{_CLASS:""PLOT"",_FOID:""" & aD(0) & """,_GEOM:""POINT(0 0)"",_STYLE:""Green,112"""
 
-                For i = 1 To Math.Min(aD.Length, aLine.Length) - 1
+                For i = 1 To Math.Min(aD.Length, aHeader.Length) - 1
                     Try
-                        s = s & "," & aLine(i) & ":""" & aD(i) & """"
+                        s = s & "," & aHeader(i) & ":""" & aD(i) & """"
                     Catch
                         s = ""
                         Exit For
@@ -614,7 +614,7 @@ Public Class frmSync
         Dim sList As List(Of String)
         Dim sInboxFolder As String = GetConfigSetting("USERNAME")
         Dim sSaveTo As String
-        Dim sJFL As String
+        Dim sSaveFolder As String
 
         sList = myFTP.GetFileList(sInboxFolder)
 
@@ -642,13 +642,13 @@ Public Class frmSync
                 ' JFL and CSV files each get a job folder named after the file, and other files go
                 ' to the inbox. Example: "A12.CSV" is saved as "…\A12\A12.CSV" and converted to
                 ' A12.JFL beside it.
-                sJFL = GetMyJobDataFolder() & "\" & Path.GetFileNameWithoutExtension(sFtpFile)
-                Directory.CreateDirectory(sJFL)
-                sSaveTo = sJFL & "\" & Path.GetFileName(sFtpFile)
+                sSaveFolder = GetMyJobDataFolder() & "\" & Path.GetFileNameWithoutExtension(sFtpFile)
+                Directory.CreateDirectory(sSaveFolder)
+                sSaveTo = sSaveFolder & "\" & Path.GetFileName(sFtpFile)
             Else
-                sJFL = GetMyDaldarixFolder() & "\inbox"
-                Directory.CreateDirectory(sJFL)
-                sSaveTo = sJFL & "\" & Path.GetFileName(sFtpFile)
+                sSaveFolder = GetMyDaldarixFolder() & "\inbox"
+                Directory.CreateDirectory(sSaveFolder)
+                sSaveTo = sSaveFolder & "\" & Path.GetFileName(sFtpFile)
             End If
 
             If Not myFTP.RetrieveFromFTP(sFtpFile, sSaveTo, True) Then Return False
