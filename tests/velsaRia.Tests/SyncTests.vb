@@ -57,16 +57,16 @@ Public Class SyncTests
         Return File.ReadAllText(Path.Combine(sFolder, sFile))
     End Function
 
-    ''' <summary>
-    ''' Shows a new frmSync that records every status and summary text, with a timer that closes
-    ''' any message box it opens.
-    ''' </summary>
     Private Sub CloseAll()
         For Each oForm As Form In Application.OpenForms.Cast(Of Form).ToList()
             oForm.Close()
         Next
     End Sub
 
+    ''' <summary>
+    ''' Shows a new frmSync that records every status and summary text, with a timer that closes
+    ''' any message box it opens.
+    ''' </summary>
     Private Function Start() As velsaRia.frmSync
         CloseAll()
         Dim f As New velsaRia.frmSync
